@@ -1,8 +1,9 @@
 Imports System.ServiceModel
 Imports System.Xml
 
+Namespace GH_Service
 ''' <summary>
-''' Calls are not marshalled onto the WPF UI thread, so the blocking waits inside each operation do
+''' Calls are not marshalled onto the window's UI thread, so the blocking waits inside each operation do
 ''' not freeze the window.
 ''' </summary>
 <ServiceBehavior(UseSynchronizationContext:=False, IncludeExceptionDetailInFaults:=True)>
@@ -803,3 +804,4 @@ Public Class AlreLorService
     End Function
 #End Region
 End Class
+End Namespace
