@@ -54,7 +54,7 @@ Public Class AlreLorService
     ''' characters are searched for in this space-joined string. Only prefixes listed here are
     ''' cleaned up.
     ''' </summary>
-    Private Shared AllTypes As String = String.Join(" ", {FID_COUPON, FID_CHECKIN, FID_CHECKOUT, FID_JOINCI, FID_CHECKOUT, FID_LEAVECO, FID_GETROOMINFO, "ret"})
+    Private Shared AllTypes As String = String.Join(" ", {FID_COUPON, FID_CHECKIN, FID_CHECKOUT, FID_JOINCI, FID_GETITEM, FID_LEAVECO, FID_GETROOMINFO, "ret"})
 #End Region
     ''' <summary>
     ''' Waits up to 30 s for the back office to acknowledge, polling for a file such as "cic007.acc"

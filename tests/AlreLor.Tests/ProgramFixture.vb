@@ -5,6 +5,7 @@ Imports System.Text
 Imports System.Threading
 Imports System.Threading.Tasks
 Imports AlreLor.GH_Service
+Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
@@ -20,6 +21,7 @@ Public Class ProgramFixture
     Private ReadOnly HttpServer As New Server
 
     Public Sub New()
+        If Directory.Exists(WorkPath) Then Directory.Delete(WorkPath, True)
         Directory.CreateDirectory(WorkPath)
         Host = New ServiceHost(GetType(AlreLorService))
         Host.Open()
@@ -41,7 +43,8 @@ Public Class ProgramFixture
     End Function
 
     Public Shared Function Body(response As Task(Of HttpResponseMessage)) As JObject
-        Return JObject.Parse(response.Result.Content.ReadAsStringAsync().Result)
+        Dim settings As New JsonSerializerSettings With {.DateParseHandling = DateParseHandling.None}
+        Return JsonConvert.DeserializeObject(Of JObject)(response.Result.Content.ReadAsStringAsync().Result, settings)
     End Function
 
     ''' <summary>
