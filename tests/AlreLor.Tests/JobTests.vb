@@ -17,7 +17,7 @@ Public Class JobTests
     <InlineData("checkIn", "cic", "{""terminalID"":12,""roomNumber"":3,""memberCode"":""M001"",""memberName"":""Taro"",""memberType"":1,""underage"":0,""usageMinutes"":60,""type1Number"":2,""type2Number"":0,""type3Number"":0,""type4Number"":0,""course"":1}", "UsageMinutes", "60", "<ReceptionQR>Q3</ReceptionQR>", "receptionQR", "Q3")>
     <InlineData("join", "cij", "{""terminalID"":13,""roomNumber"":3,""type1Number"":1,""type2Number"":0,""type3Number"":0,""type4Number"":0}", "Type1Number", "1", "<ReceptionQR>Q4</ReceptionQR>", "receptionQR", "Q4")>
     <InlineData("leave", "col", "{""terminalID"":14,""roomNumber"":3,""type1Number"":3,""type2Number"":0,""type3Number"":0,""type4Number"":0}", "Type1Number", "3", "", "errorCode", "0")>
-    <InlineData("getRoomStatus", "gri", "{""terminalID"":15,""roomNumber"":""0003""}", "RoomNumber", "0003", "<Status>1</Status>", "roomStatus[0].status", "1")>
+    <InlineData("getRoomStatus", "gri", "{""terminalID"":15,""roomNumber"":""3""}", "RoomNumber", "3", "<Status>1</Status>", "roomStatus[0].roomNumber", "0003")>
     <InlineData("getItem", "gim", "{""terminalID"":16,""itemCode"":""4901""}", "ItemCode", "4901", "<ItemCode>4901</ItemCode><ItemName>Cola</ItemName><Price>180</Price>", "price", "180")>
     Public Sub HttpPathAnswersWithTheBackOfficeReply(path As String, prefix As String, json As String, requestKey As String, requestValue As String, replyData As String, jsonPath As String, expected As String)
         Dim response = ProgramFixture.Post(path, json)

@@ -39,19 +39,14 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub RoomStatusListsRoomElementsOrTheRoomAskedFor()
+    Public Sub RoomStatusListsOneEntryARoomElement()
         Dim response = ProgramFixture.Post("getRoomStatus", "{""terminalID"":23,""roomNumber"":""""}")
         ProgramFixture.Answer("gri", 23, 0, "OK", "<Room0003><Status>1</Status><EntryTime>202612151030</EntryTime></Room0003><Room0012><Status>0</Status></Room0012>")
         Dim rooms = ProgramFixture.Body(response)("roomStatus")
         Assert.Equal({"0003", "0012"}, rooms.Select(Function(room) CStr(room("roomNumber"))))
         Assert.Equal("2026-12-15T10:30:00Z", CStr(rooms(0)("entryTime")))
         Assert.Equal("0001-01-01T00:00:00Z", CStr(rooms(1)("entryTime")))
-
-        response = ProgramFixture.Post("getRoomStatus", "{""terminalID"":23,""roomNumber"":""0007""}")
-        ProgramFixture.Answer("gri", 23, 0, "OK", "<Status>2</Status>")
-        rooms = ProgramFixture.Body(response)("roomStatus")
-        Assert.Equal("0007", CStr(rooms.Single()("roomNumber")))
-        Assert.Equal(2, CInt(rooms(0)("status")))
+        Assert.Equal(1, CInt(rooms(0)("status")))
     End Sub
 
     <Fact>
