@@ -50,7 +50,7 @@ Public Class AlreLorService
     Const FID_GETROOMINFO As String = "gri"
     Const FID_GETITEM As String = "gim"
     ''' <summary>
-    ''' These are the three-letter prefixes the cleanup routines remove. The file name's first three
+    ''' These are the three-letter prefixes that DeleteResultFile removes. The file name's first three
     ''' characters are searched for in this space-joined string. Only prefixes listed here are
     ''' cleaned up.
     ''' </summary>
@@ -116,13 +116,13 @@ Public Class AlreLorService
                 Try
                     '0:ファイル読込が可能になるまで待つ
                     ' RET***.xmlファイルをロック無しで開く
-                    Dim fs As New System.IO.FileStream(
+                    Using fs As New System.IO.FileStream(
                                 retPath, System.IO.FileMode.Open,
                                 System.IO.FileAccess.Read, IO.FileShare.ReadWrite)
-                    'XMLファイルを読み込む
-                    xml.Load(fs)
-                    'ファイルを閉じる
-                    fs.Close()
+                        'XMLファイルを読み込む
+                        xml.Load(fs)
+                        'ファイルを閉じる
+                    End Using
                     Logger.WriteTrace("GCATCOMM", "response XML[{0}]", xml.OuterXml)
                     Dim s As String = System.IO.File.ReadAllText(retPath)
                     If pass > 1 Then
@@ -345,8 +345,8 @@ Public Class AlreLorService
     ''' </summary>
     Private Sub DeleteReceiptFile(terminalID As Integer)
         For Each f As IO.FileInfo In New System.IO.DirectoryInfo(My.Settings.WorkPath).GetFiles
-            If (f.Extension.ToLower() = ".txt") AndAlso AllTypes.IndexOf(f.Name.Substring(0, 3).ToLower) >= 0 Then
-                If CInt(f.Name.Substring(3, 3)) = terminalID Then
+            If (f.Extension.ToLower() = ".txt") AndAlso f.Name.ToLower().StartsWith("receptionreceipt") Then
+                If f.Name.ToLower().EndsWith($"_{terminalID:000}.txt") Then
                     Dim i As Integer
                     ' Each attempt first waits 200 ms, and i ends at 6 only when all five deletes
                     ' have failed.

@@ -120,7 +120,7 @@ Friend Module RestartManager
                     Exit Do
                 End If
 
-                For Each processInfo In rgAffectedApps
+                For Each processInfo In Linq.Enumerable.Take(rgAffectedApps, CInt(pnProcInfo))
 
                     Dim process As Process = Nothing
                     Try

@@ -56,8 +56,6 @@ Public Class Server
             Logger.WriteTrace("DEBUG", "OnRequested result.CompletedSynchronously:" & result.CompletedSynchronously)
             Logger.WriteTrace("DEBUG", "OnRequested listener.IsListening:" & activeListener.IsListening)
 
-            Dim context As HttpListenerContext = activeListener.EndGetContext(result)
-
             Dim request As HttpListenerRequest = Nothing
             Dim response As HttpListenerResponse = Nothing
 
@@ -66,6 +64,7 @@ Public Class Server
 
             Dim url1 As String = ""
             Try
+                Dim context As HttpListenerContext = activeListener.EndGetContext(result)
                 Dim clientIP As String = Nothing
 
                 request = context.Request
@@ -123,6 +122,7 @@ Public Class Server
                             body = ProcGetItem(json)
                         Case Else
                             procFlg = False
+                            response.StatusCode = 404
                     End Select
                 Else
                     'JSONの解析はしないが後処理の実施は行うため、再設定
@@ -133,7 +133,7 @@ Public Class Server
 
                 If procFlg Then
                     body = adjustText(body)
-                    Dim encording As Encoding = Encoding.GetEncoding("UTF-8")
+                    Dim encording As Encoding = New UTF8Encoding(False)
                     response.AddHeader("Content-Type", "application/json")
                     response.AddHeader("Access-Control-Allow-Origin", "*")
                     response.AddHeader("Access-Control-Allow-Methods", "GET, POST, PUT, OPTIONS")
@@ -158,6 +158,7 @@ Public Class Server
 
             Catch ex As Exception
                 Logger.WriteTrace("ERR", ex.ToString())
+                If osw Is Nothing AndAlso response IsNot Nothing Then response.StatusCode = If(TypeOf ex Is JsonException OrElse TypeOf ex Is InvalidCastException, 400, 500)
             Finally
                 Try
                     If osw IsNot Nothing Then osw.Close()
@@ -197,6 +198,7 @@ Public Class Server
             HttpStatusMessage = "parameter error.パラメータエラー"
         End If
 
+        If HttpStatusCode = 400 Then Return ""
         rtn = GHService.CheckCoupon(couponInfo)
 
         log = "{"
@@ -269,6 +271,7 @@ Public Class Server
             Logger.WriteTrace("WNG", "ProcCheckIn:Read parameter Warning:{0}", ex.ToString)
         End Try
 
+        If HttpStatusCode = 400 Then Return ""
         rtn = GHService.Checkin(checkinInfo)
 
         log = "{"
@@ -326,6 +329,7 @@ Public Class Server
         Catch ex As Exception
         End Try
 
+        If HttpStatusCode = 400 Then Return ""
         rtn = GHService.JoinCheckin(joinCheckinInfo)
 
         log = "{"
@@ -377,6 +381,7 @@ Public Class Server
             HttpStatusMessage = "parameter error.パラメータエラー"
         End If
 
+        If HttpStatusCode = 400 Then Return ""
         rtn = GHService.LeaveCheckout(leaveCheckoutInfo)
 
         log = "{"
@@ -421,6 +426,7 @@ Public Class Server
         Catch ex As Exception
         End Try
 
+        If HttpStatusCode = 400 Then Return ""
         rtn = GHService.GetRoomInfo(roomInfo)
 
         log = "{"
@@ -487,6 +493,7 @@ Public Class Server
         End If
 
 
+        If HttpStatusCode = 400 Then Return ""
         rtn = GHService.GetItem(itemInfo)
 
         log = "{"

@@ -14,14 +14,18 @@ Public Class Util
     Private Shared SJIS As Text.Encoding = Text.Encoding.GetEncoding(932)
 
     Public Shared Function SubStrSJIS(ByVal input As String, ByVal start As Integer, ByVal length As Integer) As String
-        Dim bytes As Byte() = Text.Encoding.Default.GetBytes(input)
-        If (bytes(start + length - 1) < &H81 OrElse bytes(start + length - 1) > &H9F) AndAlso
+        Dim bytes As Byte() = SJIS.GetBytes(input)
+        Dim last As Integer = start
+        Do While last < start + length - 1
+            last += If((bytes(last) >= &H81 AndAlso bytes(last) <= &H9F) OrElse (bytes(last) >= &HE0 AndAlso bytes(last) <= &HFC), 2, 1)
+        Loop
+        If last > start + length - 1 OrElse (bytes(start + length - 1) < &H81 OrElse bytes(start + length - 1) > &H9F) AndAlso
             (bytes(start + length - 1) < &HE0 OrElse bytes(start + length - 1) > &HFC) Then
         Else
             bytes(start + length - 1) = 32
         End If
 
-        Return Text.Encoding.Default.GetString(bytes, start, length)
+        Return SJIS.GetString(bytes, start, length)
     End Function
 
     Public Shared Function PadRightSJIS(ByVal input As String, ByVal length As Integer) As String

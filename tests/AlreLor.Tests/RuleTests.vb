@@ -30,12 +30,19 @@ Public Class RuleTests
         Assert.Equal("満室です", CStr(body("errorMessage")))
     End Sub
 
-    <Fact>
-    Public Sub EmptyBodyIsRejectedWithoutARequestFile()
-        Dim response = ProgramFixture.Post("checkIn", "")
+    <Theory>
+    <InlineData("checkIn", "", "cic*")>
+    <InlineData("checkIn", "{""terminalID"":31,""memberCode"":""M"",""memberName"":""N"",""memberType"":1,""underage"":0,""usageMinutes"":60,""type1Number"":1,""type2Number"":0,""type3Number"":0,""type4Number"":0,""course"":1}", "*cic031*")>
+    <InlineData("join", "{""terminalID"":32,""roomNumber"":3,""type1Number"":""one"",""type2Number"":0,""type3Number"":0,""type4Number"":0}", "*cij032*")>
+    <InlineData("leave", "{""terminalID"":33,""roomNumber"":3,""type1Number"":1,""type2Number"":0,""type3Number"":0}", "*col033*")>
+    <InlineData("validateCoupon", "{""terminalID"":34,""couponQR"":""QR-5""}", "*ccp034*")>
+    <InlineData("getRoomStatus", "{""roomNumber"":""3""}", "*gri000*")>
+    <InlineData("getItem", "{""terminalID"":36}", "*gim036*")>
+    Public Sub MissingOrMalformedParameterIsRejectedWithoutARequestFile(path As String, json As String, requestFiles As String)
+        Dim response = ProgramFixture.Post(path, json)
         Assert.Equal(400, CInt(response.Result.StatusCode))
         Assert.StartsWith("parameter error", response.Result.ReasonPhrase)
-        Assert.Empty(Directory.GetFiles(ProgramFixture.WorkPath, "cic*"))
+        Assert.Empty(Directory.GetFiles(ProgramFixture.WorkPath, requestFiles))
     End Sub
 
     <Fact>
@@ -58,6 +65,7 @@ Public Class RuleTests
         Assert.Equal("R5", CStr(body("receptionQR")))
         Assert.Equal(Convert.ToBase64String(sjis.GetBytes("受付票 5号室")), CStr(body("receptionPrePrintData")))
         Assert.Equal(Convert.ToBase64String(sjis.GetBytes("ご利用ありがとうございました")), CStr(body("receptionAfterPrintData")))
+        Assert.Empty(Directory.GetFiles(ProgramFixture.WorkPath, "ReceptionReceipt*_024.txt"))
     End Sub
 
     <Fact>
