@@ -36,7 +36,7 @@ Public Class AlreLorService
     Const ERROR_ORDER_INVALID_DETAIL As Integer = 30
     Const ERROR_UNREGISTERED_TABLE As Integer = 31
     ''' <summary>
-    ''' This value also serves as the 100 ms poll interval and as the code for internal exceptions.
+    ''' This value also serves as the code for internal exceptions.
     ''' </summary>
     Const ERROR_FILE_UNDEFINED As Integer = 100
     Const ERROR_FILE_UNAVAILABLE As Integer = 101
@@ -63,18 +63,14 @@ Public Class AlreLorService
     ''' </summary>
     Private Function WaitForAccept(cmd As String, terminalID As Integer) As Boolean
         Debug.WriteLine("WaitForAccept")
-        Dim t0 As Date = Date.Now
-        t0 = t0.AddSeconds(30)
-        Dim endT As Long = t0.Ticks
+        Dim endT As Long = Date.Now.AddSeconds(30).Ticks
         ' The deadline is fixed once, before the loop, in local-time ticks.
         Do Until Date.Now.Ticks > endT
             'ACCファイルが作成されたかチェック
             If System.IO.File.Exists(IO.Path.Combine(My.Settings.WorkPath, $"{cmd}{terminalID:000}.acc")) Then
                 Return True
             End If
-            ' The poll interval is taken from ERROR_FILE_UNDEFINED (100 ms). Changing that code
-            ' also changes the polling rate.
-            System.Threading.Thread.Sleep(ERROR_FILE_UNDEFINED)
+            System.Threading.Thread.Sleep(100)
         Loop
         Logger.WriteTrace("DEBUG", "WaitForAccept({0}, {1}) timeout", terminalID, cmd)
         DeleteResultFile(terminalID)
@@ -91,27 +87,25 @@ Public Class AlreLorService
     Private Function ReadResult(ByRef status As Integer, ByRef msg As String, terminalID As Integer, ByRef data As Dictionary(Of String, String), Optional ByRef datalist As List(Of Dictionary(Of String, String)) = Nothing, Optional roomNo As String = "") As Boolean
         Logger.WriteTrace("DEBUG", "ReadResult")
         'RET***.XMLが作成されたかチェック
-        Dim t0 As Date = Date.Now
         ' The reply gets 60 s, counted separately from the 30 s accept wait, so one request can
         ' block its WCF call for about 90 s plus retries.
-        t0 = t0.AddSeconds(60)
-        Dim endT As Long = t0.Ticks
-        Dim retFlush As Boolean
+        Dim endT As Long = Date.Now.AddSeconds(60).Ticks
+        Dim retExists As Boolean
         Dim retPath As String = IO.Path.Combine(My.Settings.WorkPath, $"ret{terminalID:000}.xml")
         Do Until Date.Now.Ticks > endT
             If System.IO.File.Exists(retPath) Then
-                retFlush = True
+                retExists = True
                 Exit Do
             End If
-            System.Threading.Thread.Sleep(ERROR_FILE_UNDEFINED)
+            System.Threading.Thread.Sleep(100)
         Loop
-        If retFlush Then
+        If retExists Then
             'RET***.xmlを読む
             Dim xml As New XmlDocument()
-            Dim retry = ERROR_MEMBER_ALREADY
+            Dim retry = 20
             ' The reply file can exist before the back office has finished writing it, so a failed
-            ' load is retried up to 20 times, 200 ms apart, about 4 s in all. The 20 comes from
-            ' ERROR_MEMBER_ALREADY. On the last pass the exception goes to the caller.
+            ' load is retried up to 20 times, 200 ms apart, about 4 s in all. On the last pass the
+            ' exception goes to the caller.
             For pass = 1 To retry
                 Try
                     '0:ファイル読込が可能になるまで待つ
@@ -124,7 +118,6 @@ Public Class AlreLorService
                         'ファイルを閉じる
                     End Using
                     Logger.WriteTrace("GCATCOMM", "response XML[{0}]", xml.OuterXml)
-                    Dim s As String = System.IO.File.ReadAllText(retPath)
                     If pass > 1 Then
                         Logger.WriteTrace("DEBUG", "Retried ReadResult({0}/{1}) {2}", pass, retry, retPath)
                     End If
@@ -174,12 +167,12 @@ Public Class AlreLorService
                 End If
                 ' The reply is treated as multi-room if any Room0001 to Room9999 element exists.
                 ' When none exists, this scan costs 9999 XPath queries on every reply.
-                Dim ifEx As Boolean = False
+                Dim multiRoom As Boolean = False
                 For roomIndex = 1 To 9999
                     Dim roomNode As XmlNode = xml.SelectSingleNode("/OrderResult/Data/Room" + roomIndex.ToString("D4"))
-                    If roomNode IsNot Nothing Then ifEx = True : Exit For
+                    If roomNode IsNot Nothing Then multiRoom = True : Exit For
                 Next
-                If ifEx = True Then
+                If multiRoom = True Then
                     datalist = New List(Of Dictionary(Of String, String))
                     ' Gaps in the numbering are skipped. The element suffix becomes RoomNumber, so
                     ' Room0012 gives "0012". A child element that is also named RoomNumber would
@@ -302,8 +295,6 @@ Public Class AlreLorService
         ' already exists, so the previous request file for this terminal must have been consumed
         ' first.
         System.IO.File.Move(IO.Path.Combine(My.Settings.WorkPath, $"_{filename}{terminalID:000}.xml"), IO.Path.Combine(My.Settings.WorkPath, $"{filename}{terminalID:000}.xml"))
-        Dim fn As String = IO.Path.Combine(My.Settings.WorkPath, $"{filename}{terminalID:000}.xml")
-        Dim xml As String = System.IO.File.ReadAllText(fn)
     End Sub
 
     ''' <summary>
@@ -467,10 +458,7 @@ Public Class AlreLorService
 
             If ReadResult(result, message, info.TerminalID, data, datalist) Then
                 If result = 0 Then
-                    Dim checkinTime As Integer = 0
                     Dim value As String = ""
-                    Dim receiptPath As String = IO.Path.Combine(My.Settings.WorkPath, $"ReceptionReceipt{info.TerminalID:000}.txt")
-                    Dim afterReceiptPath As String = IO.Path.Combine(My.Settings.WorkPath, $"ReceptionReceipt{info.TerminalID:000}.txt")
                     checkinResult.ErrorCode = 0
                     checkinResult.ErrorMessage = ""
                     ' These values exist only when ReadResult found ReceptionQR and could read the
@@ -525,7 +513,6 @@ Public Class AlreLorService
 
             If ReadResult(result, message, info.TerminalID, data, datalist) Then
                 If result = 0 Then
-                    Dim checkinTime As Integer = 0
                     Dim value As String = ""
                     joincheckinResult.ErrorCode = 0
                     joincheckinResult.ErrorMessage = ""
@@ -575,8 +562,6 @@ Public Class AlreLorService
 
             If ReadResult(result, message, info.TerminalID, data, datalist) Then
                 If result = 0 Then
-                    Dim checkinTime As Integer = 0
-                    Dim value As String = ""
                     leavecheckoutResult.ErrorCode = 0
                     leavecheckoutResult.ErrorMessage = ""
 
@@ -755,7 +740,6 @@ Public Class AlreLorService
                 Dim result As Integer
                 Dim message As String = ""
                 Dim data As Dictionary(Of String, String) = Nothing
-                Dim datalist As New List(Of Dictionary(Of String, String))
 
                 ' No datalist is passed, so a reply with Room elements still fills data with the
                 ' last room.
