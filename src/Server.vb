@@ -62,7 +62,7 @@ Public Class Server
             Dim isr As System.IO.StreamReader = Nothing
             Dim osw As System.IO.StreamWriter = Nothing
 
-            Dim url1 As String = ""
+            Dim operationName As String = ""
             Try
                 Dim context As HttpListenerContext = activeListener.EndGetContext(result)
                 Dim clientIP As String = Nothing
@@ -87,13 +87,13 @@ Public Class Server
                 If request.RawUrl <> "" Then
                     Dim si As Integer = request.RawUrl.LastIndexOf("/") + 1
                     Try
-                        url1 = request.RawUrl.Substring(si, request.RawUrl.Length - si)
+                        operationName = request.RawUrl.Substring(si, request.RawUrl.Length - si)
                     Catch ex As Exception
                         Logger.WriteTrace("ERR", "error:{0}", ex)
                     End Try
                 End If
 
-                Logger.WriteTrace("DEBUG", "url:{0}", url1)
+                Logger.WriteTrace("DEBUG", "url:{0}", operationName)
                 Dim body As String = isr.ReadToEnd()
                 Logger.WriteTrace("DEBUG", "Request Body[{0}]", body)
                 '20190808 Request Bodyの読み込みを追加
@@ -107,7 +107,7 @@ Public Class Server
 
                 Dim procFlg As Boolean = True
                 If body <> "" Then
-                    Select Case url1
+                    Select Case operationName
                         Case "validateCoupon"
                             body = ProcValidateCoupon(json)
                         Case "checkIn"
@@ -133,7 +133,7 @@ Public Class Server
 
                 If procFlg Then
                     body = adjustText(body)
-                    Dim encording As Encoding = New UTF8Encoding(False)
+                    Dim responseEncoding As Encoding = New UTF8Encoding(False)
                     response.AddHeader("Content-Type", "application/json")
                     response.AddHeader("Access-Control-Allow-Origin", "*")
                     response.AddHeader("Access-Control-Allow-Methods", "GET, POST, PUT, OPTIONS")
@@ -144,11 +144,11 @@ Public Class Server
 
                     If request.HttpMethod = "OPTIONS" Then
                         response.StatusCode = 204
-                        response.StatusDescription() = ""
+                        response.StatusDescription = ""
                     Else
                         response.StatusCode = HttpStatusCode
-                        response.StatusDescription() = HttpStatusMessage
-                        osw = New IO.StreamWriter(response.OutputStream, encording)
+                        response.StatusDescription = HttpStatusMessage
+                        osw = New IO.StreamWriter(response.OutputStream, responseEncoding)
                         osw.Write(body)
                         osw.Flush()
                         Logger.WriteTrace("DEBUG", "Response Body[{0}]", body)
@@ -176,7 +176,7 @@ Public Class Server
     End Sub
 
     Private Function ProcValidateCoupon(ByVal json As JObject) As String
-        Dim log As String = ""
+        Dim responseJson As String = ""
 
         Dim couponInfo As New GH_Service.CouponInfo
         Dim rtn As New GH_Service.CouponResult
@@ -201,27 +201,27 @@ Public Class Server
         If HttpStatusCode = 400 Then Return ""
         rtn = GHService.CheckCoupon(couponInfo)
 
-        log = "{"
+        responseJson = "{"
         Try
-            log += """errorCode"":" & rtn.ErrorCode & ","
-            log += """errorMessage"":""" & rtn.ErrorMessage & ""","
-            log += """couponCode"":" & rtn.CouponCode & ","
-            log += """couponName"":""" & rtn.CouponName & """"
+            responseJson += """errorCode"":" & rtn.ErrorCode & ","
+            responseJson += """errorMessage"":""" & rtn.ErrorMessage & ""","
+            responseJson += """couponCode"":" & rtn.CouponCode & ","
+            responseJson += """couponName"":""" & rtn.CouponName & """"
         Catch ex As Exception
             Logger.WriteTrace("ERR", "ProcValidateCoupon Write json Error:{0}", ex.ToString)
         End Try
-        log += "}"
+        responseJson += "}"
 
-        If rtn.ErrorCode = 3 Then
+        If rtn.ErrorCode = GH_Service.AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
 
-        Return log
+        Return responseJson
     End Function
 
     Private Function ProcCheckIn(ByVal json As JObject) As String
-        Dim log As String = ""
+        Dim responseJson As String = ""
 
         Dim checkinInfo As New GH_Service.CheckinInfo
         Dim rtn As New GH_Service.CheckinResult
@@ -274,28 +274,28 @@ Public Class Server
         If HttpStatusCode = 400 Then Return ""
         rtn = GHService.Checkin(checkinInfo)
 
-        log = "{"
+        responseJson = "{"
         Try
-            log += """errorCode"":" & rtn.ErrorCode & ","
-            log += """errorMessage"":""" & rtn.ErrorMessage & ""","
-            log += """receptionPrePrintData"":""" & rtn.ReceptionPrePrintData & ""","
-            log += """receptionAfterPrintData"":""" & rtn.ReceptionAfterPrintData & ""","
-            log += """receptionQR"":""" & rtn.ReceptionQR & """"
+            responseJson += """errorCode"":" & rtn.ErrorCode & ","
+            responseJson += """errorMessage"":""" & rtn.ErrorMessage & ""","
+            responseJson += """receptionPrePrintData"":""" & rtn.ReceptionPrePrintData & ""","
+            responseJson += """receptionAfterPrintData"":""" & rtn.ReceptionAfterPrintData & ""","
+            responseJson += """receptionQR"":""" & rtn.ReceptionQR & """"
         Catch ex As Exception
             Logger.WriteTrace("ERR", "ProcCheckIn:Write json Error:{0}", ex.ToString)
         End Try
-        log += "}"
+        responseJson += "}"
 
-        If rtn.ErrorCode = 3 Then
+        If rtn.ErrorCode = GH_Service.AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
 
-        Return log
+        Return responseJson
     End Function
 
     Private Function ProcJoin(ByVal json As JObject) As String
-        Dim log As String = ""
+        Dim responseJson As String = ""
 
         Dim joinCheckinInfo As New GH_Service.JoinCheckinInfo
         Dim rtn As New GH_Service.JoinCheckinResult
@@ -332,28 +332,28 @@ Public Class Server
         If HttpStatusCode = 400 Then Return ""
         rtn = GHService.JoinCheckin(joinCheckinInfo)
 
-        log = "{"
+        responseJson = "{"
         Try
-            log += """errorCode"":" & rtn.ErrorCode & ","
-            log += """errorMessage"":""" & rtn.ErrorMessage & ""","
-            log += """receptionPrePrintData"":""" & rtn.ReceptionPrePrintData & ""","
-            log += """receptionAfterPrintData"":""" & rtn.ReceptionAfterPrintData & ""","
-            log += """receptionQR"":""" & rtn.ReceptionQR & """"
+            responseJson += """errorCode"":" & rtn.ErrorCode & ","
+            responseJson += """errorMessage"":""" & rtn.ErrorMessage & ""","
+            responseJson += """receptionPrePrintData"":""" & rtn.ReceptionPrePrintData & ""","
+            responseJson += """receptionAfterPrintData"":""" & rtn.ReceptionAfterPrintData & ""","
+            responseJson += """receptionQR"":""" & rtn.ReceptionQR & """"
         Catch ex As Exception
             Logger.WriteTrace("ERR", "ProcJoin:Write Json Error:{0}", ex.ToString)
         End Try
-        log += "}"
+        responseJson += "}"
 
-        If rtn.ErrorCode = 3 Then
+        If rtn.ErrorCode = GH_Service.AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
 
-        Return log
+        Return responseJson
     End Function
 
     Private Function ProcLeave(ByVal json As JObject) As String
-        Dim log As String = ""
+        Dim responseJson As String = ""
 
         Dim leaveCheckoutInfo As New GH_Service.LeaveCheckoutInfo
         Dim rtn As New GH_Service.LeaveCheckoutResult
@@ -384,29 +384,28 @@ Public Class Server
         If HttpStatusCode = 400 Then Return ""
         rtn = GHService.LeaveCheckout(leaveCheckoutInfo)
 
-        log = "{"
+        responseJson = "{"
         Try
-            log += """errorCode"":" & rtn.ErrorCode & ","
-            log += """errorMessage"":""" & rtn.ErrorMessage & """"
+            responseJson += """errorCode"":" & rtn.ErrorCode & ","
+            responseJson += """errorMessage"":""" & rtn.ErrorMessage & """"
         Catch ex As Exception
             Logger.WriteTrace("ERR", "ProcLeave:Write Json Error:{0}", ex.ToString)
         End Try
-        log += "}"
+        responseJson += "}"
 
-        If rtn.ErrorCode = 3 Then
+        If rtn.ErrorCode = GH_Service.AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
 
-        Return log
+        Return responseJson
     End Function
 
     Private Function ProcGetRoomStatus(ByVal json As JObject) As String
-        Dim log As String = ""
+        Dim responseJson As String = ""
 
         Dim roomInfo As New GH_Service.RoomInfo
         Dim rtn As New GH_Service.RoomInfoList
-        Dim roomInfoStr As String = ""
         '暗黙の型変換などができなのがつらい
         Try
             roomInfo.TerminalID = CInt(json("terminalID"))
@@ -429,48 +428,48 @@ Public Class Server
         If HttpStatusCode = 400 Then Return ""
         rtn = GHService.GetRoomInfo(roomInfo)
 
-        log = "{"
+        responseJson = "{"
         Dim i As Integer
         Try
-            log += """errorCode"":" & rtn.ErrorCode & ","
-            log += """errorMessage"":""" & rtn.ErrorMessage & ""","
-            log += """roomStatus"": ["
+            responseJson += """errorCode"":" & rtn.ErrorCode & ","
+            responseJson += """errorMessage"":""" & rtn.ErrorMessage & ""","
+            responseJson += """roomStatus"": ["
             If rtn.ErrorCode = 0 Then
                 i = 0
                 For Each roomInfoResult As GH_Service.RoomInfoResult In rtn.RoomInfos
                     If i > 0 Then
-                        log += ","
+                        responseJson += ","
                     End If
                     i += 1
-                    log += "{""roomNumber"":""" & CInt(roomInfoResult.RoomNumber).ToString("D4") & ""","
-                    log += """status"":" & roomInfoResult.Status & ","
-                    log += """entryTime"": """ & roomInfoResult.EntryTime & ""","
-                    log += """usageMinutes"":" & roomInfoResult.UsageMinutes & ","
-                    log += """exitTime"": """ & roomInfoResult.ExitTime & ""","
-                    log += """type1Number"":" & roomInfoResult.Type1Number & ","
-                    log += """type2Number"":" & roomInfoResult.Type2Number & ","
-                    log += """type3Number"":" & roomInfoResult.Type3Number & ","
-                    log += """type4Number"":" & roomInfoResult.Type4Number & ","
-                    log += """course"":" & roomInfoResult.Course & ","
-                    log += """aycdType"":""" & roomInfoResult.AycdType & ""","
-                    log += """aycdEndTime"":""" & roomInfoResult.AycdEndTime & """}"
+                    responseJson += "{""roomNumber"":""" & CInt(roomInfoResult.RoomNumber).ToString("D4") & ""","
+                    responseJson += """status"":" & roomInfoResult.Status & ","
+                    responseJson += """entryTime"": """ & roomInfoResult.EntryTime & ""","
+                    responseJson += """usageMinutes"":" & roomInfoResult.UsageMinutes & ","
+                    responseJson += """exitTime"": """ & roomInfoResult.ExitTime & ""","
+                    responseJson += """type1Number"":" & roomInfoResult.Type1Number & ","
+                    responseJson += """type2Number"":" & roomInfoResult.Type2Number & ","
+                    responseJson += """type3Number"":" & roomInfoResult.Type3Number & ","
+                    responseJson += """type4Number"":" & roomInfoResult.Type4Number & ","
+                    responseJson += """course"":" & roomInfoResult.Course & ","
+                    responseJson += """aycdType"":""" & roomInfoResult.AycdType & ""","
+                    responseJson += """aycdEndTime"":""" & roomInfoResult.AycdEndTime & """}"
                 Next
             End If
         Catch ex As Exception
             Logger.WriteTrace("ERR", "ProcGetRoomStatus:Write json Error:{0}", ex.ToString)
         End Try
-        log += "]}"
+        responseJson += "]}"
 
-        If rtn.ErrorCode = 3 Then
+        If rtn.ErrorCode = GH_Service.AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
 
-        Return log
+        Return responseJson
     End Function
 
     Private Function ProcGetItem(ByVal json As JObject) As String
-        Dim log As String = ""
+        Dim responseJson As String = ""
 
         Dim itemInfo As New GH_Service.ItemInfo
         Dim rtn As New GH_Service.ItemResult
@@ -496,33 +495,31 @@ Public Class Server
         If HttpStatusCode = 400 Then Return ""
         rtn = GHService.GetItem(itemInfo)
 
-        log = "{"
+        responseJson = "{"
         Try
-            log += """errorCode"":" & rtn.ErrorCode & ","
-            log += """errorMessage"":""" & rtn.ErrorMessage & ""","
-            log += """itemCode"":""" & rtn.ItemCode & ""","
-            log += """itemName"":""" & rtn.ItemName & ""","
-            log += """price"":" & rtn.Price
+            responseJson += """errorCode"":" & rtn.ErrorCode & ","
+            responseJson += """errorMessage"":""" & rtn.ErrorMessage & ""","
+            responseJson += """itemCode"":""" & rtn.ItemCode & ""","
+            responseJson += """itemName"":""" & rtn.ItemName & ""","
+            responseJson += """price"":" & rtn.Price
         Catch ex As Exception
             Logger.WriteTrace("ERR", "ProcGetItem:Write json Error:{0}", ex.ToString)
         End Try
-        log += "}"
+        responseJson += "}"
 
-        If rtn.ErrorCode = 3 Then
+        If rtn.ErrorCode = GH_Service.AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
 
-        Return log
+        Return responseJson
     End Function
 
-    Private Function adjustText(ByVal _log As String) As String
-        Dim tmpStr As String
-        tmpStr = _log
-        tmpStr = Replace(tmpStr, vbTab, String.Empty)
-        tmpStr = Replace(tmpStr, vbCrLf, String.Empty)
-        tmpStr = Replace(tmpStr, vbCr, String.Empty)
-        Return tmpStr
+    Private Function adjustText(ByVal text As String) As String
+        text = Replace(text, vbTab, String.Empty)
+        text = Replace(text, vbCrLf, String.Empty)
+        text = Replace(text, vbCr, String.Empty)
+        Return text
     End Function
 
     Private Function ToNameValueString(ByVal nvc As Specialized.NameValueCollection) As String
