@@ -80,14 +80,14 @@ Friend Module RestartManager
             ' "N" formats the GUID as 32 hex digits without hyphens, giving each call its own
             ' session key.
             Dim retValue = RmStartSession(handle, 0, Guid.NewGuid().ToString("N"))
-            If retValue <> 0 Then
+            If retValue <> ERROR_SUCCESS Then
                 Throw New Win32Exception("Failed to start a Restart Manager session.")
             End If
 
             Dim resultFromRegisterResources As UInteger
             resultFromRegisterResources = RmRegisterResources(handle, CType(filePaths.Length, UInteger), filePaths, 0, Nothing, 0, Nothing)
 
-            If resultFromRegisterResources <> 0 Then
+            If resultFromRegisterResources <> ERROR_SUCCESS Then
                 Throw New Win32Exception("Failed to register target files to a Restart Manager session.")
             End If
 
@@ -116,7 +116,7 @@ Friend Module RestartManager
                 End Select
 
                 ' No process holds the files, so there is nothing to yield.
-                If pnProcInfo = 0UL Then
+                If pnProcInfo = 0UI Then
                     Exit Do
                 End If
 
